@@ -1,0 +1,8 @@
+Partial Class HistoryForm
+    Inherits Form
+
+    Private ReadOnly searchBox As New TextBox()
+    Private ReadOnly table As New DataGridView()
+    Private ReadOnly hint As New Label()
+    Private ReadOnly scanButton As New Button()
+End Class
