@@ -33,9 +33,9 @@ Friend NotInheritable Class WatermarkDemoPanel
         If IsDisposed OrElse animationTimer Is Nothing Then
             Return
         End If
-        ' The timer runs only when the animation page is active, an effect other than None is
+        ' The timer runs only when the animation page is active, an animated effect (not Fixed) is
         ' chosen, and the panel is visible.
-        If animationPageActive AndAlso VisualEffect <> WatermarkEffect.None AndAlso Visible Then
+        If animationPageActive AndAlso VisualEffect <> WatermarkEffect.Fixed AndAlso Visible Then
             animationTimer.Start()
         Else
             animationTimer.Stop()

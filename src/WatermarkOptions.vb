@@ -1,3 +1,21 @@
+''' <summary>
+''' Members take implicit values from zero in declared order.
+''' </summary>
+Public Enum WatermarkEffect
+    Fixed
+    Moving
+    Wave
+End Enum
+
+''' <summary>
+''' Members take implicit values from zero in declared order.
+''' </summary>
+Public Enum WatermarkMode
+    Basic
+    Distributed
+    Strong
+End Enum
+
 Public NotInheritable Class WatermarkOptions
     Public Property Text As String = "© SAMPLE VIDEO"
     Public Property OpacityPercent As Integer = 21
