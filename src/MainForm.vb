@@ -687,8 +687,9 @@ Partial Public NotInheritable Class MainForm
         Dim menuTitles() As String = {"작업 목록", "워터마크 설정", "출력 및 인코딩", "영상 미리보기", "작업 로그", "사용 가이드"}
         Dim menuIcons() As UiGlyph = {UiGlyph.Files, UiGlyph.Shield, UiGlyph.Settings, UiGlyph.Eye, UiGlyph.Logs, UiGlyph.Files}
         For index = 0 To 5
+            Dim pageIndex = index
             Dim nav_button As New SidebarButton With {.Dock = DockStyle.Fill, .Text = menuTitles(index), .GlyphKind = menuIcons(index), .Margin = New Padding(0, 2, 0, 3)}
-            AddHandler nav_button.Click, Sub() ShowPage(index)
+            AddHandler nav_button.Click, Sub() ShowPage(pageIndex)
             navButtons.Add(nav_button) : menu.Controls.Add(nav_button, 0, index)
         Next
         nav.Controls.Add(menu, 0, 2)
