@@ -35,7 +35,8 @@ Public Class InterfaceTests
                 For index = 5 To 0 Step -1
                     buttons(index).PerformClick()
                     Assert.Equal(titles(index), header.Text)
-                    Assert.Equal(Enumerable.Range(0, 7).Select(Function(other) other = index), buttons.Select(Function(button) button.IsActive))
+                    Dim shown = index
+                    Assert.Equal(Enumerable.Range(0, 7).Select(Function(other) other = shown), buttons.Select(Function(button) button.IsActive))
                 Next
                 main.Close()
             End Using
