@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Reflection
 
 Public Class InterfaceTests
@@ -30,7 +31,7 @@ Public Class InterfaceTests
         Using session = Await SignIn(New FakeServer())
             Using main As New MainForm(session)
                 main.Show()
-                Dim header = DirectCast(GetType(MainForm).GetField("pageHeader", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(main), Label)
+                Dim header = Member(Of Label)(main, "pageHeader")
                 Dim buttons = FindAll(Of SidebarButton)(main)
                 For index = 5 To 0 Step -1
                     buttons(index).PerformClick()
@@ -41,5 +42,70 @@ Public Class InterfaceTests
                 main.Close()
             End Using
         End Using
+    End Function
+
+    <Fact>
+    Public Async Function VideoListTakesDroppedFilesAndRemovesThem() As Task
+        Using session = Await SignIn(New FakeServer())
+            Using main As New MainForm(session)
+                main.Show()
+                Dim grid = Member(Of DataGridView)(main, "fileTable")
+                Dim counter = Member(Of Label)(main, "countAll")
+                Dim hint = Member(Of Label)(main, "emptyFileHint")
+                Dim dropped As New DataObject(DataFormats.FileDrop, New String() {ClipWithAudio.Value, MovingBoxClip.Value, Root, ClipWithAudio.Value})
+                GetType(Control).GetMethod("OnDragDrop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(main, {New DragEventArgs(dropped, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
+                Assert.Equal(2, grid.Rows.Count)
+                Assert.Equal("2", counter.Text)
+                Assert.False(hint.Visible)
+
+                grid.ClearSelection()
+                grid.Rows(1).Selected = True
+                Member(Of ModernButton)(main, "btnRemove").PerformClick()
+                Assert.Equal(ClipWithAudio.Value, DirectCast(grid.Rows.Cast(Of DataGridViewRow)().Single().DataBoundItem, VideoItem).FilePath)
+                Assert.Equal("1", counter.Text)
+                Member(Of ModernButton)(main, "btnClear").PerformClick()
+                Assert.Equal(0, grid.Rows.Count)
+                Assert.Equal("0", counter.Text)
+                Assert.True(hint.Visible)
+                main.Close()
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Async Function ExportSettingsAreReadFromTheControls() As Task
+        Using session = Await SignIn(New FakeServer())
+            Using main As New MainForm(session)
+                main.Show()
+                Member(Of TextBox)(main, "watermarkText").Text = "  © QA COPY  "
+                Member(Of ComboBox)(main, "modeBox").SelectedItem = "강력형 (strong)"
+                Member(Of ComboBox)(main, "effectBox").SelectedIndex = 2
+                Member(Of NumericUpDown)(main, "densityPercentBox").Value = 175
+                Member(Of NumericUpDown)(main, "opacityPercentBox").Value = 40
+                Member(Of TextBox)(main, "recipient").Text = " Partner A "
+                Dim folder = Path.Combine(Root, "picked")
+                Member(Of TextBox)(main, "outputFolder").Text = """" & folder & """"
+                Member(Of ComboBox)(main, "presetBox").SelectedItem = "ultrafast"
+                Member(Of ComboBox)(main, "fpsBox").SelectedItem = "4"
+                Dim collect = GetType(MainForm).GetMethod("CollectOptions", BindingFlags.NonPublic Or BindingFlags.Instance)
+
+                Dim options = DirectCast(collect.Invoke(main, Nothing), WatermarkOptions)
+                Assert.Equal("© QA COPY", options.Text)
+                Assert.Equal(WatermarkMode.Strong, options.Mode)
+                Assert.Equal(WatermarkEffect.Wave, options.Effect)
+                Assert.Equal({175, 40, 4}, {options.DensityPercent, options.OpacityPercent, options.MotionSamplesPerSecond})
+                Assert.Equal({"Partner A", "ultrafast", folder, Ffmpeg, Ffprobe}, {options.Recipient, options.Preset, options.OutputDirectory, options.FfmpegPath, options.FfprobePath})
+
+                Member(Of TextBox)(main, "watermarkText").Text = "   "
+                Dim failure = Assert.Throws(Of TargetInvocationException)(Function() collect.Invoke(main, Nothing))
+                Assert.IsType(Of ArgumentException)(failure.InnerException)
+                Assert.Equal("워터마크 문구를 입력하세요.", failure.InnerException.Message)
+                main.Close()
+            End Using
+        End Using
+    End Function
+
+    Private Shared Function Member(Of T)(main As MainForm, name As String) As T
+        Return DirectCast(GetType(MainForm).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(main), T)
     End Function
 End Class
