@@ -112,7 +112,9 @@ Friend NotInheritable Class UiPainting
                     Case UiGlyph.Info
                         g.DrawEllipse(p, 2, 2, 16, 16)
                         g.DrawLine(p, 10, 9, 10, 14)
-                        g.FillEllipse(New SolidBrush(color), 9.0F, 5.5F, 2.0F, 2.0F)
+                        Using dot As New SolidBrush(color)
+                            g.FillEllipse(dot, 9.0F, 5.5F, 2.0F, 2.0F)
+                        End Using
                     Case UiGlyph.Checkmark
                         g.DrawLines(p, New Point() {New Point(3, 10), New Point(8, 15), New Point(17, 5)})
                 End Select
