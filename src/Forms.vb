@@ -48,6 +48,7 @@ Public NotInheritable Class UpdateService
     ' Queries the server for a new version, downloads the updater
     ' and launches it when the user agrees.
     Public Shared Function CheckAndLaunch() As Boolean
+        Dim accepted As Boolean = False
         Try
             ' Blocking on the task here does not deadlock the UI thread, because QueryAsync never
             ' resumes on the captured context.
@@ -64,6 +65,7 @@ Public NotInheritable Class UpdateService
                 MessageBoxIcon.Information) <> DialogResult.Yes Then
                 Return False
             End If
+            accepted = True
 
             Dim downloadUrl As String = QueryAsync("eltatec_updater", "", "down").GetAwaiter().GetResult()
             If downloadUrl.Length = 0 Then
@@ -72,7 +74,7 @@ Public NotInheritable Class UpdateService
 
             Dim downloadHandler As New HttpClientHandler()
             ' With redirects off, a 3xx answer is a non-success status, so GetByteArrayAsync
-            ' throws and the method returns False.
+            ' throws, the error is shown and the method returns False.
             downloadHandler.AllowAutoRedirect = False
 
             Dim bytes() As Byte
@@ -114,7 +116,11 @@ Public NotInheritable Class UpdateService
             ' True means only that the updater process was started.
             Return True
         Catch ex As Exception
-            ' Every failure after the prompt, network, file or launch, ends silently as False.
+            ' A failure before the prompt ends silently as False. One after the user accepted,
+            ' network, file or launch, is shown first, then sign-in goes on with this version.
+            If accepted Then
+                MessageBox.Show(ex.Message, "Video Watermark PRO 업데이트", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End If
             Return False
         End Try
     End Function
