@@ -56,10 +56,10 @@ Public NotInheritable Class ExportService
             Dim blindPadding = CInt(gPadding * CDbl(canvasSize.Width) / canvasW)
             ' Wave effect: pre-render 12 animated frames (one per 30° phase step).
             If options.Effect = WatermarkEffect.Wave Then
-                For phaseStep As Integer = 0 To 11
+                For phaseStep As Integer = 0 To WatermarkEffects.WaveLayerCount - 1
                     ct.ThrowIfCancellationRequested()
                     Using bmp = WatermarkRenderer.CreateTiledBitmap(canvasSize.Width, canvasSize.Height, options, exportId,
-                                                                    blindPadding, phaseStep, 12)
+                                                                    blindPadding, phaseStep, WatermarkEffects.WaveLayerCount)
                         bmp.Save(IO.Path.Combine(workDir, "wave_" & phaseStep.ToString(CultureInfo.InvariantCulture) & ".png"),
                                  ImageFormat.Png)
                     End Using
@@ -178,7 +178,7 @@ Public NotInheritable Class ExportService
         Dim sb As New StringBuilder()
         sb.Append("[0:v]setpts=PTS-STARTPTS,format=rgba[base];")
 
-        Dim tileCount = If(options.Effect = WatermarkEffect.Wave, 12, 1)
+        Dim tileCount = If(options.Effect = WatermarkEffect.Wave, WatermarkEffects.WaveLayerCount, 1)
         ' Input 0 is the source and inputs 1..tileCount are the tiles. The badge and signal follow
         ' in that order, which must match the -i order in BuildArguments.
         For i = 0 To tileCount - 1
@@ -203,19 +203,16 @@ Public NotInheritable Class ExportService
                 sb.Append(edgePadding.ToString(invariant)).Append("+").Append(amplitudeY.ToString(invariant))
                 sb.Append("*cos(t*0.83)':eval=frame:shortest=1:format=auto[marked];")
             Case WatermarkEffect.Wave
-                Dim ampX = WatermarkEffects.WaveAmplitudeX(edgePadding)
                 Dim ampY = WatermarkEffects.WaveAmplitudeY(edgePadding)
-                Const waveFreq = 1.8R                                                          ' rad/s
-                Const waveDPhase = Math.PI / 6.0    ' radians per phase step
-                Dim freqStr = waveFreq.ToString("0.00", invariant)
+                Dim freqStr = WatermarkEffects.WaveSpeed.ToString("0.00", invariant)
                 ' "R" keeps the full round-trip precision of pi/6 in the expression text.
-                Dim dPhaseStr = waveDPhase.ToString("R", invariant)
+                Dim dPhaseStr = WatermarkEffects.WavePhaseStep.ToString("R", invariant)
                 Dim waveCurrent = "base"
                 ' The 12 overlays are chained base -> wave_out_0 -> ... -> marked. Each tile is
                 ' phase-shifted by waveStep * pi/6, so step 3 lags by pi/2.
-                For waveIndex = 0 To 11
+                For waveIndex = 0 To WatermarkEffects.WaveLayerCount - 1
                     Dim waveStep = waveIndex.ToString(invariant)
-                    Dim waveNext = If(waveIndex = 11, "marked", "wave_out_" & waveStep)
+                    Dim waveNext = If(waveIndex = WatermarkEffects.WaveLayerCount - 1, "marked", "wave_out_" & waveStep)
                     sb.Append("[").Append(waveCurrent).Append("][wave_tile_").Append(waveStep)
                     sb.Append("]overlay=x=-").Append(edgePadding.ToString(invariant))
                     ' round() keeps each wave offset on whole pixel rows.
@@ -268,7 +265,7 @@ Public NotInheritable Class ExportService
         sb.Append("-i ").Append(FfmpegTools.QuotePath(input)).Append(" ")
         If options.Effect = WatermarkEffect.Wave Then
             ' Pre-rendered wave frames: 12 tiles, one per 30° phase step.
-            For i = 0 To 11
+            For i = 0 To WatermarkEffects.WaveLayerCount - 1
                 sb.Append("-loop 1 -framerate 30 -i wave_").Append(i.ToString(CultureInfo.InvariantCulture)).Append(".png ")
             Next
         Else

@@ -53,7 +53,7 @@ Friend NotInheritable Class WatermarkDemoPanel
         Dim cacheKey As String = overlayWidth.ToString() & "|" & overlayHeight.ToString() & "|" & WatermarkCaption & "|" & Strength.ToString() & "|" & ProtectionMode.ToString() & "|" & ForensicTag.ToString() & "|" & VisualEffect.ToString() & "|" & Density.ToString()
         ' A wave cache counts as ready only when all 12 frames exist, so a partly filled list is
         ' rebuilt.
-        Dim cacheReady As Boolean = If(VisualEffect = WatermarkEffect.Wave, waveOverlayCache.Count = 12, overlayCache IsNot Nothing)
+        Dim cacheReady As Boolean = If(VisualEffect = WatermarkEffect.Wave, waveOverlayCache.Count = WatermarkEffects.WaveLayerCount, overlayCache IsNot Nothing)
         If cacheReady AndAlso String.Equals(overlayCacheKey, cacheKey, StringComparison.Ordinal) Then
             Return
         End If
@@ -77,8 +77,8 @@ Friend NotInheritable Class WatermarkDemoPanel
         If VisualEffect = WatermarkEffect.Wave Then
             ' Builds one bitmap for each of the 12 wave layers, passing the layer index and the
             ' layer count.
-            For y As Integer = 0 To 11
-                waveOverlayCache.Add(WatermarkRenderer.CreateTiledBitmap(overlayWidth + edgePadding * 2, overlayHeight + edgePadding * 2, options, "PREVIEW", edgePadding, y, 12))
+            For layerIndex As Integer = 0 To WatermarkEffects.WaveLayerCount - 1
+                waveOverlayCache.Add(WatermarkRenderer.CreateTiledBitmap(overlayWidth + edgePadding * 2, overlayHeight + edgePadding * 2, options, "PREVIEW", edgePadding, layerIndex, WatermarkEffects.WaveLayerCount))
             Next
         Else
             overlayCache = WatermarkRenderer.CreateTiledBitmap(overlayWidth + edgePadding * 2, overlayHeight + edgePadding * 2, options, "PREVIEW", edgePadding, -1, 1)
