@@ -47,26 +47,26 @@ Public NotInheritable Class ExportService
             Report(progress, 0, $"워터마크 이미지 생성 중... ({options.Effect.ToString()}, 밀도 {options.DensityPercent.ToString()}%)")
             ' CreateFilterGraph calls EdgePadding again with the same arguments, so the rendered
             ' canvas and the scale/overlay offsets stay in step.
-            Dim gPadding = WatermarkEffects.EdgePadding(info.DisplayWidth, info.DisplayHeight, options.Effect)
-            Dim canvasW = info.DisplayWidth + 2 * gPadding
-            Dim canvasH = info.DisplayHeight + 2 * gPadding
+            Dim edgePadding = WatermarkEffects.EdgePadding(info.DisplayWidth, info.DisplayHeight, options.Effect)
+            Dim canvasW = info.DisplayWidth + 2 * edgePadding
+            Dim canvasH = info.DisplayHeight + 2 * edgePadding
             Dim canvasSize = WatermarkRenderer.CanvasSize(canvasW, canvasH)
-            ' The padding is scaled to the rendered canvas. For example, gPadding 100, canvasW
+            ' The padding is scaled to the rendered canvas. For example, edgePadding 100, canvasW
             ' 2120 and a canvas width of 1060 give 50.
-            Dim blindPadding = CInt(gPadding * CDbl(canvasSize.Width) / canvasW)
+            Dim scaledPadding = CInt(edgePadding * CDbl(canvasSize.Width) / canvasW)
             ' Wave effect: pre-render 12 animated frames (one per 30° phase step).
             If options.Effect = WatermarkEffect.Wave Then
                 For phaseStep As Integer = 0 To WatermarkEffects.WaveLayerCount - 1
                     ct.ThrowIfCancellationRequested()
                     Using bmp = WatermarkRenderer.CreateTiledBitmap(canvasSize.Width, canvasSize.Height, options, exportId,
-                                                                    blindPadding, phaseStep, WatermarkEffects.WaveLayerCount)
+                                                                    scaledPadding, phaseStep, WatermarkEffects.WaveLayerCount)
                         bmp.Save(IO.Path.Combine(workDir, "wave_" & phaseStep.ToString(CultureInfo.InvariantCulture) & ".png"),
                                  ImageFormat.Png)
                     End Using
                 Next
             Else
                 Using tileBitmap = WatermarkRenderer.CreateTiledBitmap(canvasSize.Width, canvasSize.Height, options,
-                                                                       exportId, blindPadding, -1, 1)
+                                                                       exportId, scaledPadding, -1, 1)
                     tileBitmap.Save(IO.Path.Combine(workDir, "tile.png"), ImageFormat.Png)
                 End Using
             End If

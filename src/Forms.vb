@@ -132,11 +132,11 @@ Public NotInheritable Class UpdateService
             ByVal version As String,
             ByVal kind As String) As Threading.Tasks.Task(Of String)
 
-        Dim tokenHandler As New HttpClientHandler()
+        Dim queryHandler As New HttpClientHandler()
         ' A redirect is not followed. EnsureSuccessStatusCode then throws on the 3xx status.
-        tokenHandler.AllowAutoRedirect = False
+        queryHandler.AllowAutoRedirect = False
 
-        Using client As New HttpClient(tokenHandler)
+        Using client As New HttpClient(queryHandler)
             ' Each query gets 8 seconds. The download gets 30.
             client.Timeout = TimeSpan.FromSeconds(8)
 

@@ -688,9 +688,9 @@ Partial Public NotInheritable Class MainForm
         Dim menuIcons() As UiGlyph = {UiGlyph.Files, UiGlyph.Shield, UiGlyph.Settings, UiGlyph.Eye, UiGlyph.Logs, UiGlyph.Files}
         For index = 0 To 5
             Dim pageIndex = index
-            Dim nav_button As New SidebarButton With {.Dock = DockStyle.Fill, .Text = menuTitles(index), .GlyphKind = menuIcons(index), .Margin = New Padding(0, 2, 0, 3)}
-            AddHandler nav_button.Click, Sub() ShowPage(pageIndex)
-            navButtons.Add(nav_button) : menu.Controls.Add(nav_button, 0, index)
+            Dim navButton As New SidebarButton With {.Dock = DockStyle.Fill, .Text = menuTitles(index), .GlyphKind = menuIcons(index), .Margin = New Padding(0, 2, 0, 3)}
+            AddHandler navButton.Click, Sub() ShowPage(pageIndex)
+            navButtons.Add(navButton) : menu.Controls.Add(navButton, 0, index)
         Next
         nav.Controls.Add(menu, 0, 2)
         ' The seventh row holds the feedback button, which opens a dialog rather than a page. It

@@ -66,11 +66,11 @@ Public NotInheritable Class WatermarkEffects
         Return -padding + CInt(Math.Round(WaveAmplitudeY(padding) * Math.Sin(layerIndex * WavePhaseStep - seconds * WaveSpeed)))
     End Function
 
-    Public Shared Sub DrawWaveLayer(g As Drawing.Graphics, completeWords As Drawing.Image, displayWidth As Integer,
+    Public Shared Sub DrawWaveLayer(g As Drawing.Graphics, artwork As Drawing.Image, displayWidth As Integer,
                                     displayHeight As Integer, seconds As Double, layerIndex As Integer)
-        If completeWords Is Nothing Then Return
+        If artwork Is Nothing Then Return
         Dim padding = EdgePadding(displayWidth, displayHeight, WatermarkEffect.Wave)
-        g.DrawImageUnscaled(completeWords, WaveX(padding, seconds, layerIndex), WaveY(padding, seconds, layerIndex))
+        g.DrawImageUnscaled(artwork, WaveX(padding, seconds, layerIndex), WaveY(padding, seconds, layerIndex))
     End Sub
 
     Public Shared Sub DrawEffect(g As Drawing.Graphics, artwork As Drawing.Image, displayWidth As Integer,
