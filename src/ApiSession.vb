@@ -80,9 +80,8 @@ Public NotInheritable Class ApiSession
         End If
 
         Dim payload = response.Trim()
-        Dim doubleQuote As String = Convert.ToChar(34).ToString()
-        If payload.StartsWith(doubleQuote, StringComparison.Ordinal) AndAlso
-           payload.EndsWith(doubleQuote, StringComparison.Ordinal) Then
+        If payload.StartsWith("""", StringComparison.Ordinal) AndAlso
+           payload.EndsWith("""", StringComparison.Ordinal) Then
             Dim serializer As New DataContractJsonSerializer(GetType(String))
             Using ms As New MemoryStream(Encoding.UTF8.GetBytes(payload))
                 payload = CStr(serializer.ReadObject(ms))

@@ -16,7 +16,7 @@ Public NotInheritable Class UpdateService
         Try
             ' A body that starts with a double quote is taken as a JSON string literal and
             ' unescaped first. Malformed JSON throws, which is caught and gives an empty result.
-            If text.StartsWith(Convert.ToChar(34).ToString(), StringComparison.Ordinal) Then
+            If text.StartsWith("""", StringComparison.Ordinal) Then
                 Using stream As New System.IO.MemoryStream(System.Text.Encoding.UTF8.GetBytes(text))
                     text = DirectCast(New DataContractJsonSerializer(GetType(String)).ReadObject(stream), String)
                 End Using

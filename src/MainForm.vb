@@ -577,8 +577,6 @@ Partial Public NotInheritable Class MainForm
         If String.IsNullOrWhiteSpace(outputFolder.Text) Then Throw New ArgumentException("출력 폴더를 지정하세요.")
         If String.IsNullOrWhiteSpace(watermarkText.Text) Then Throw New ArgumentException("워터마크 문구를 입력하세요.")
 
-        Dim presetText = Convert.ToString(presetBox.SelectedItem)
-
         ' Mode and Effect are cast straight from SelectedIndex, so the item order in modeBox and
         ' effectBox must match the order of WatermarkMode and WatermarkEffect.
         Return New WatermarkOptions With {
@@ -592,7 +590,7 @@ Partial Public NotInheritable Class MainForm
             .HiddenSignal = chkHiddenSignal.Checked,
             .Recipient = recipient.Text.Trim(),
             .Crf = Decimal.ToInt32(quality.Value),
-            .Preset = presetText,
+            .Preset = Convert.ToString(presetBox.SelectedItem),
             .MotionSamplesPerSecond = Integer.Parse(Convert.ToString(fpsBox.SelectedItem), Globalization.CultureInfo.InvariantCulture),
             .OutputDirectory = IO.Path.GetFullPath(outputFolder.Text.Trim().Trim(""""c)),
             .FfmpegPath = IO.Path.GetFullPath(ffmpeg),

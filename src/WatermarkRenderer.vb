@@ -145,14 +145,11 @@ Public NotInheritable Class WatermarkRenderer
                 Dim detail = If(options.ForensicId, "ID " & exportId, "MOTION TRACK")
                 Dim size = CSng(Math.Max(11R, Math.Min(25R, badgeWidth / 21R)))
                 Using measureFont = New Font("Segoe UI", size, FontStyle.Bold, GraphicsUnit.Pixel)
-                    Using measureDetail = New Font("Segoe UI", Math.Max(10.0F, size * 0.7F), FontStyle.Regular, GraphicsUnit.Pixel)
-                        Dim primaryWidth = g.MeasureString(primary, measureFont).Width
-                        ' Shrinks the primary text to fit within 20 px of margins, never below 9
-                        ' px.
-                        If primaryWidth > badgeWidth - 20 Then
-                            size = CSng(Math.Max(9R, size * (badgeWidth - 20R) / primaryWidth))
-                        End If
-                    End Using
+                    Dim primaryWidth = g.MeasureString(primary, measureFont).Width
+                    ' Shrinks the primary text to fit within 20 px of margins, never below 9 px.
+                    If primaryWidth > badgeWidth - 20 Then
+                        size = CSng(Math.Max(9R, size * (badgeWidth - 20R) / primaryWidth))
+                    End If
                 End Using
                 Using primaryFont = New Font("Segoe UI", size, FontStyle.Bold, GraphicsUnit.Pixel),
                       detailFont = New Font("Segoe UI", Math.Max(9.0F, size * 0.75F), FontStyle.Regular, GraphicsUnit.Pixel)
@@ -209,7 +206,7 @@ Public NotInheritable Class WatermarkRenderer
         Dim joinNext = False
         Dim regionalState = 0
         Do While enumerator.MoveNext()
-            Dim element = CStr(enumerator.GetTextElement())
+            Dim element = enumerator.GetTextElement()
             Dim code = Char.ConvertToUtf32(element, 0)
             Dim isRegional = code >= &H1F1E6 AndAlso code <= &H1F1FF
             Dim isModifier = code = &H200D OrElse
@@ -224,7 +221,7 @@ Public NotInheritable Class WatermarkRenderer
                 result.Add(element)
             End If
             ' An element ending in ZWJ pulls the next element into it.
-            joinNext = element.EndsWith(Convert.ToChar(&H200D).ToString(), StringComparison.Ordinal)
+            joinNext = element.EndsWith(ChrW(&H200D), StringComparison.Ordinal)
             ' 0 means no indicator, 1 an unpaired one and 2 a completed pair, so a third indicator
             ' starts a new element.
             regionalState = If(isRegional, If(joinPrevious AndAlso regionalState = 1, 2, 1), 0)
