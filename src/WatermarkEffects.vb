@@ -27,8 +27,8 @@ Public NotInheritable Class WatermarkEffects
     End Function
 
     Public Shared Function WaveAmplitudeY(padding As Integer) As Integer
-        ' Between 4 and WaveLayerCount pixels; padding 97 gives round(11.64) = 12.
-        Return Math.Max(4, Math.Min(WaveLayerCount, CInt(Math.Round(padding * 0.12R))))
+        ' Between 4 and 12 pixels; padding 97 gives round(11.64) = 12.
+        Return Math.Max(4, Math.Min(12, CInt(Math.Round(padding * 0.12R))))
     End Function
 
     Public Shared Function MovingAmplitudeX(padding As Integer) As Integer
